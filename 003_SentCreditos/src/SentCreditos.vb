@@ -526,6 +526,7 @@ Public Class SentCreditos
         cnn = conec.Abrir
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ConciliarDepositos")
+        cmd = cnn.CreateCommand
         cmd.Connection = cnn
         cmd.Transaction = myTrans
 
@@ -620,6 +621,7 @@ Public Class SentCreditos
         cnn = conec.Abrir
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "DesconciliarDepositos")
+        cmd = cnn.CreateCommand
         cmd.Connection = cnn
         cmd.Transaction = myTrans
 
