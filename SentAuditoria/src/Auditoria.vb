@@ -1,7 +1,7 @@
 ''' <summary>
-''' Audit records. Each method writes one row through the command it is handed, so the row commits
-''' or rolls back with the caller's transaction, and clears the parameters it added. A failure
-''' throws, so the caller rolls back.
+''' Audit records. Each method writes one row, dated by the server, through the command it is
+''' handed, so the row commits or rolls back with the caller's transaction, and clears the
+''' parameters it added. A failure throws, so the caller rolls back.
 ''' </summary>
 Public Class Auditoria
 
@@ -9,18 +9,8 @@ Public Class Auditoria
     Public Sub InsertarTabla(ByVal tabla As String, ByVal codigo As String, ByVal descripcion As String, _
                              ByVal alta As Integer, ByVal modificacion As Integer, ByVal baja As Integer, _
                              ByVal codusuario As Long, ByVal codempresa As Long, ByVal cmd As SqlCommand)
-        cmd.CommandText = "INSERT INTO AUDITORIATABLA (TABLA, CODIGO, DESCRIPCION, ALTA, MODIFICACION, BAJA, CODUSUARIO, CODEMPRESA, FECGRA) " _
-            & "VALUES (@TABLA, @CODIGO, @DESCRIPCION, @ALTA, @MODIFICACION, @BAJA, @CODUSUARIO, @CODEMPRESA, GETDATE ())"
-        cmd.Parameters.AddWithValue("@TABLA", If(tabla, ""))
-        cmd.Parameters.AddWithValue("@CODIGO", If(codigo, ""))
-        cmd.Parameters.AddWithValue("@DESCRIPCION", If(descripcion, ""))
-        cmd.Parameters.AddWithValue("@ALTA", alta)
-        cmd.Parameters.AddWithValue("@MODIFICACION", modificacion)
-        cmd.Parameters.AddWithValue("@BAJA", baja)
-        cmd.Parameters.AddWithValue("@CODUSUARIO", codusuario)
-        cmd.Parameters.AddWithValue("@CODEMPRESA", codempresa)
-        cmd.ExecuteNonQuery()
-        cmd.Parameters.Clear()
+        Insertar(cmd, "AUDITORIATABLA", "TABLA, CODIGO, DESCRIPCION, ALTA, MODIFICACION, BAJA, CODUSUARIO, CODEMPRESA", _
+                 tabla, codigo, descripcion, alta, modificacion, baja, codusuario, codempresa)
     End Sub
 
     'Registra un movimiento de un módulo (depósitos, conciliaciones)
@@ -29,27 +19,18 @@ Public Class Auditoria
                                   ByVal fecha1 As String, ByVal fecha2 As String, ByVal texto As String, ByVal importes As String, _
                                   ByVal cantidad As Integer, ByVal alta As Integer, ByVal modificacion As Integer, ByVal baja As Integer, _
                                   ByVal codusuario As Long, ByVal codempresa As Long, ByVal cmd As SqlCommand)
-        cmd.CommandText = "INSERT INTO AUDITORIAMOVIMIENTO (MODULO, SUCURSAL, DESCRIPCION1, DESCRIPCION2, MONEDA, COTIZACION1, COTIZACION2, " _
-            & "FECHA1, FECHA2, TEXTO, IMPORTES, CANTIDAD, ALTA, MODIFICACION, BAJA, CODUSUARIO, CODEMPRESA, FECGRA) " _
-            & "VALUES (@MODULO, @SUCURSAL, @DESCRIPCION1, @DESCRIPCION2, @MONEDA, @COTIZACION1, @COTIZACION2, " _
-            & "@FECHA1, @FECHA2, @TEXTO, @IMPORTES, @CANTIDAD, @ALTA, @MODIFICACION, @BAJA, @CODUSUARIO, @CODEMPRESA, GETDATE ())"
-        cmd.Parameters.AddWithValue("@MODULO", If(modulo, ""))
-        cmd.Parameters.AddWithValue("@SUCURSAL", If(sucursal, ""))
-        cmd.Parameters.AddWithValue("@DESCRIPCION1", If(descripcion1, ""))
-        cmd.Parameters.AddWithValue("@DESCRIPCION2", If(descripcion2, ""))
-        cmd.Parameters.AddWithValue("@MONEDA", If(moneda, ""))
-        cmd.Parameters.AddWithValue("@COTIZACION1", If(cotizacion1, ""))
-        cmd.Parameters.AddWithValue("@COTIZACION2", If(cotizacion2, ""))
-        cmd.Parameters.AddWithValue("@FECHA1", If(fecha1, ""))
-        cmd.Parameters.AddWithValue("@FECHA2", If(fecha2, ""))
-        cmd.Parameters.AddWithValue("@TEXTO", If(texto, ""))
-        cmd.Parameters.AddWithValue("@IMPORTES", If(importes, ""))
-        cmd.Parameters.AddWithValue("@CANTIDAD", cantidad)
-        cmd.Parameters.AddWithValue("@ALTA", alta)
-        cmd.Parameters.AddWithValue("@MODIFICACION", modificacion)
-        cmd.Parameters.AddWithValue("@BAJA", baja)
-        cmd.Parameters.AddWithValue("@CODUSUARIO", codusuario)
-        cmd.Parameters.AddWithValue("@CODEMPRESA", codempresa)
+        Insertar(cmd, "AUDITORIAMOVIMIENTO", "MODULO, SUCURSAL, DESCRIPCION1, DESCRIPCION2, MONEDA, COTIZACION1, COTIZACION2, FECHA1, FECHA2, " _
+                 & "TEXTO, IMPORTES, CANTIDAD, ALTA, MODIFICACION, BAJA, CODUSUARIO, CODEMPRESA", modulo, sucursal, descripcion1, descripcion2, _
+                 moneda, cotizacion1, cotizacion2, fecha1, fecha2, texto, importes, cantidad, alta, modificacion, baja, codusuario, codempresa)
+    End Sub
+
+    'Inserta una fila con FECGRA = GETDATE (); cada valor va como parámetro del campo del mismo orden
+    Private Sub Insertar(ByVal cmd As SqlCommand, ByVal tabla As String, ByVal campos As String, ByVal ParamArray valores() As Object)
+        Dim parametros() As String = campos.Split(","c).Select(Function(campo) "@" & campo.Trim()).ToArray()
+        cmd.CommandText = "INSERT INTO " & tabla & " (" & campos & ", FECGRA) VALUES (" & String.Join(", ", parametros) & ", GETDATE ())"
+        For i As Integer = 0 To valores.Length - 1
+            cmd.Parameters.AddWithValue(parametros(i), If(valores(i), ""))
+        Next
         cmd.ExecuteNonQuery()
         cmd.Parameters.Clear()
     End Sub

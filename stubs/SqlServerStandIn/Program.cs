@@ -43,7 +43,7 @@ sealed class Session(TcpClient client, string postgres)
                 {
                     case 0x12: PreLogin(); break;
                     case 0x10: Login(m); break;
-                    case 0x01: Run(() => (Encoding.Unicode.GetString(m, BitConverter.ToInt32(m), m.Length - BitConverter.ToInt32(m)), new()), false); break;
+                    case 0x01: Run(() => (Encoding.Unicode.GetString(m, BitConverter.ToInt32(m), m.Length - BitConverter.ToInt32(m)), new(StringComparer.OrdinalIgnoreCase)), false); break;
                     case 0x03: Run(() => Rpc(m), true); break;
                     case 0x0E: Transaction(m); break;
                     case 0x06: var w = Writer(); Done(w, 0xFD, 0x20, 0); Send(w); break;
