@@ -7,58 +7,41 @@ Public Class Funcion
 
     'Devuelve el mayor valor del campo en la tabla, 0 si la tabla está vacía
     Public Function Maximo(ByVal campo As String, ByVal tabla As String) As Long
-        Dim abd As New BD.ABD
-        Dim cnn As SqlConnection = abd.Abrir
-        Try
-            Dim cmd As New SqlCommand("SELECT ISNULL(MAX(" & campo & "),0) FROM " & tabla, cnn)
-            Return cmd.ExecuteScalar()
-        Finally
-            abd.Cerrar(cnn)
-        End Try
+        Return Escalar("SELECT ISNULL(MAX(" & campo & "),0) FROM " & tabla)
     End Function
 
     'Indica si la empresa tiene una fila marcada con prioridad '1'
     Public Function ExistePrioridad(ByVal tabla As String, ByVal campoCodigo As String, ByVal codempresa As Long, _
                                     ByVal campoEmpresa As String, ByVal campoPrioridad As String) As Boolean
-        Dim abd As New BD.ABD
-        Dim cnn As SqlConnection = abd.Abrir
-        Try
-            Dim cmd As New SqlCommand("SELECT COUNT(" & campoCodigo & ") FROM " & tabla & " WHERE " & campoEmpresa & " = @codempresa AND " & campoPrioridad & " = '1'", cnn)
-            cmd.Parameters.AddWithValue("@codempresa", codempresa)
-            Return cmd.ExecuteScalar() > 0
-        Finally
-            abd.Cerrar(cnn)
-        End Try
+        Return Escalar("SELECT COUNT(" & campoCodigo & ") FROM " & tabla & " WHERE " & campoEmpresa & " = @codempresa AND " & campoPrioridad & " = '1'", _
+                       New SqlParameter("@codempresa", codempresa)) > 0
     End Function
 
     'Quita la prioridad '1' de las filas de la empresa, registrando usuario y fecha
     Public Sub EstablerPrioridad(ByVal tabla As String, ByVal codusuario As Long, ByVal codempresa As Long, ByVal campoUsuario As String, _
                                  ByVal campoFecha As String, ByVal campoEmpresa As String, ByVal campoPrioridad As String)
-        Dim abd As New BD.ABD
-        Dim cnn As SqlConnection = abd.Abrir
-        Try
-            Dim cmd As New SqlCommand("UPDATE " & tabla & " SET " & campoUsuario & " = @codusuario, " & campoFecha & " = GETDATE (), " & _
-                                      campoPrioridad & " = '0' WHERE " & campoPrioridad & " = '1' AND " & campoEmpresa & " = @codempresa", cnn)
-            cmd.Parameters.AddWithValue("@codusuario", codusuario)
-            cmd.Parameters.AddWithValue("@codempresa", codempresa)
-            cmd.ExecuteNonQuery()
-        Finally
-            abd.Cerrar(cnn)
-        End Try
+        Escalar("UPDATE " & tabla & " SET " & campoUsuario & " = @codusuario, " & campoFecha & " = GETDATE (), " & _
+                campoPrioridad & " = '0' WHERE " & campoPrioridad & " = '1' AND " & campoEmpresa & " = @codempresa", _
+                New SqlParameter("@codusuario", codusuario), New SqlParameter("@codempresa", codempresa))
     End Sub
 
     'Devuelve la descripción del código en la empresa, "" si no existe
     Public Function Descripcion_Tabla(ByVal campoDescripcion As String, ByVal tabla As String, ByVal campoCodigo As String, _
                                       ByVal codigo As Long, ByVal codempresa As Long) As String
+        Dim valor As Object = Escalar("SELECT RTRIM(" & campoDescripcion & ") FROM " & tabla & " WHERE " & campoCodigo & " = @codigo AND CODEMPRESA = @codempresa", _
+                                      New SqlParameter("@codigo", codigo), New SqlParameter("@codempresa", codempresa))
+        If valor Is Nothing OrElse IsDBNull(valor) Then Return ""
+        Return valor
+    End Function
+
+    'Ejecuta la sentencia en una conexión propia y devuelve el primer valor
+    Private Function Escalar(ByVal sql As String, ByVal ParamArray parametros() As SqlParameter) As Object
         Dim abd As New BD.ABD
         Dim cnn As SqlConnection = abd.Abrir
         Try
-            Dim cmd As New SqlCommand("SELECT RTRIM(" & campoDescripcion & ") FROM " & tabla & " WHERE " & campoCodigo & " = @codigo AND CODEMPRESA = @codempresa", cnn)
-            cmd.Parameters.AddWithValue("@codigo", codigo)
-            cmd.Parameters.AddWithValue("@codempresa", codempresa)
-            Dim valor As Object = cmd.ExecuteScalar()
-            If valor Is Nothing OrElse IsDBNull(valor) Then Return ""
-            Return valor
+            Dim cmd As New SqlCommand(sql, cnn)
+            cmd.Parameters.AddRange(parametros)
+            Return cmd.ExecuteScalar()
         Finally
             abd.Cerrar(cnn)
         End Try
