@@ -61,6 +61,17 @@ Module Ayuda
         Return Valor("SELECT MAX(CODCREDITO) FROM Creditos WHERE CODEMPRESA = " & e)
     End Function
 
+    'Ejecuta la acción con la cultura dada, como en un equipo configurado así
+    Sub EnCultura(ByVal nombre As String, ByVal accion As Action)
+        Dim anterior As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(nombre)
+        Try
+            accion()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = anterior
+        End Try
+    End Sub
+
     'Cierra el próximo cuadro de mensaje con su botón Aceptar, como lo haría el usuario
     Sub CerrarMensaje()
         Dim hilo As New Threading.Thread(

@@ -5,8 +5,9 @@ Public Class CuentaBancariaPrueba
     <Fact>
     Public Sub InsertarGuardaLaCuentaSinPlanYSuAuditoria()
         Catalogo(101)
-        Assert.True(cuentas.Insertar("N101", 101, "0", 101, 101, "Nueva", New Date(2026, 12, 1), 10, "Corriente", "", 1, 101))
-        Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM CuentaBancaria WHERE NUMCUENTA = 'N101' AND CODPLANCUENTA IS NULL AND SALDOMINIMO = 10")))
+        ' En un equipo con fechas mes/día la fecha de apertura se guarda igual
+        EnCultura("en-US", Sub() Assert.True(cuentas.Insertar("N101", 101, "0", 101, 101, "Nueva", New Date(2026, 12, 25), 10, "Corriente", "", 1, 101)))
+        Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM CuentaBancaria WHERE NUMCUENTA = 'N101' AND CODPLANCUENTA IS NULL AND SALDOMINIMO = 10 AND FECHAAPERTURA = '25/12/2026'")))
         Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM AuditoriaTabla WHERE CODEMPRESA = 101 AND CODIGO = 'N101' AND ALTA = 1")))
     End Sub
 
@@ -22,9 +23,15 @@ Public Class CuentaBancariaPrueba
     <Fact>
     Public Sub ModificarCambiaLaCuenta()
         Catalogo(103)
-        Assert.True(cuentas.Modificar("C103", 103, "0", 103, 103, "Cambiada", New Date(2026, 11, 2), 500, "Corriente", "", 1, 103))
-        Assert.Equal("Cambiada", Valor("SELECT DESCRIPCION FROM CuentaBancaria WHERE NUMCUENTA = 'C103' AND SALDOMINIMO = 500 AND CODPLANCUENTA IS NULL AND FECHAAPERTURA = '02/11/2026'"))
+        ' La misma cuenta del mismo banco en otra empresa no cambia
+        Valor("INSERT INTO CuentaBancaria VALUES ('C103', 103, 103, 103, 103, 'Otra empresa', '01/12/2026', 0, 1, 1030, GETDATE())")
+        EnCultura("en-US", Sub() Assert.True(cuentas.Modificar("C103", 103, "0", 103, 103, "Cambiada", New Date(2026, 11, 20), 500, "Corriente", "", 1, 103)))
+        Assert.Equal("Cambiada", Valor("SELECT DESCRIPCION FROM CuentaBancaria WHERE NUMCUENTA = 'C103' AND CODEMPRESA = 103 AND SALDOMINIMO = 500 AND CODPLANCUENTA IS NULL AND FECHAAPERTURA = '20/11/2026'"))
+        Assert.Equal("Otra empresa", Valor("SELECT DESCRIPCION FROM CuentaBancaria WHERE NUMCUENTA = 'C103' AND CODEMPRESA = 1030"))
         Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM AuditoriaTabla WHERE CODEMPRESA = 103 AND MODIFICACION = 1")))
+        ' Un plan de cuenta vacío no es un número: la modificación no se hace
+        Assert.False(cuentas.Modificar("C103", 103, "", 103, 103, "Sin plan", New Date(2026, 11, 20), 500, "Corriente", "", 1, 103))
+        Assert.Equal(0, CInt(Valor("SELECT COUNT(*) FROM CuentaBancaria WHERE DESCRIPCION = 'Sin plan'")))
     End Sub
 
     <Fact>

@@ -38,21 +38,21 @@ Public Class SentCuentaBancaria
         Dim sqlconn As New BD.ABD
         cnn = sqlconn.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand()
-        b = Date.Parse(Now, formato)
+        b = Date.Parse(Now.ToString(formato), formato)
         strFecha = CStr(b)
 
         Dim planCuentaValor As Object = CodPlanCuenta
-        ' The comparison converts the string to a number, so "0" or "00" means no ledger account
-        ' and is stored as NULL.
-        If CodPlanCuenta = 0 Then
-            planCuentaValor = DBNull.Value
-        End If
 
         ' The rollback uses this same transaction name.
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CuentaBancariaInsertar")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
+            ' The comparison converts the string to a number, so "0" or "00" means no ledger account
+            ' and is stored as NULL; a code that is not a number fails here and returns False.
+            If CodPlanCuenta = 0 Then
+                planCuentaValor = DBNull.Value
+            End If
             sql = ""
             sql = "INSERT INTO CuentaBancaria (numcuenta, codtipocuenta, codplancuenta, codmoneda, codbanco, descripcion, fechaapertura, " _
              & "saldominimo, codusuario, codempresa,  fecgra) " _
@@ -62,7 +62,7 @@ Public Class SentCuentaBancaria
              & " " & CodMoneda & " ," _
              & " " & CodBanco & "," _
              & " @descripcion, " _
-             & "'" & FECHAAPERTURA & "'," _
+             & " @fechaapertura," _
              & " " & SaldoMinimo & ", " _
              & " " & codusuario & " ," _
              & " " & codempresa & "," _
@@ -73,6 +73,7 @@ Public Class SentCuentaBancaria
             cmd.Parameters.AddWithValue("@numcuenta", If(numcuenta, ""))
             cmd.Parameters.AddWithValue("@codplancuenta", planCuentaValor)
             cmd.Parameters.AddWithValue("@descripcion", If(descripcion, ""))
+            cmd.Parameters.AddWithValue("@fechaapertura", FECHAAPERTURA)
             cmd.ExecuteNonQuery()
             ' Parameters are cleared so the command reaches the audit call with no leftover
             ' parameters.
@@ -110,7 +111,7 @@ Public Class SentCuentaBancaria
         Dim sqlconn As New BD.ABD
         cnn = sqlconn.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand()
-        b = Date.Parse(Now, formato)
+        b = Date.Parse(Now.ToString(formato), formato)
         strFecha = CStr(b)
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CuentaBancariaEliminar")
         cmd.Connection = cnn
@@ -152,31 +153,31 @@ Public Class SentCuentaBancaria
         Dim sqlconn As New BD.ABD
         cnn = sqlconn.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand()
-        b = Date.Parse(Now, formato)
+        b = Date.Parse(Now.ToString(formato), formato)
         strFecha = CStr(b)
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CuentaBancariaModificar")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Dim planCuentaValor As Object = codplancuenta
-        If codplancuenta = 0 Then
-            planCuentaValor = DBNull.Value
-        End If
         Try
+            If codplancuenta = 0 Then
+                planCuentaValor = DBNull.Value
+            End If
             sql = ""
-            ' The row is found by account number and bank only. codbanco1 is both the new value
-            ' and the key, so this method never moves an account to another bank. codempresa is
-            ' written but not matched.
+            ' The row is found by account number, bank and company. codbanco1 is both the new
+            ' value and the key, so this method never moves an account to another bank.
             sql = "UPDATE CuentaBancaria SET " _
              & "CODUSUARIO = " & codusuario & ", CODEMPRESA = " & codempresa & ", " _
              & "codtipocuenta = " & codtipocuenta & ", codplancuenta = @codplancuenta, codmoneda = " & codmoneda & ", " _
              & "codbanco = " & codbanco1 & ", " _
              & " descripcion = @descripcion , " _
-             & "fechaapertura = '" & Fechaapertura & "', saldominimo = " & saldominimo & ", " _
-             & " FECGRA = GETDATE ()  WHERE numcuenta = @numcuenta AND Codbanco = " & codbanco1 & " "
+             & "fechaapertura = @fechaapertura, saldominimo = " & saldominimo & ", " _
+             & " FECGRA = GETDATE ()  WHERE numcuenta = @numcuenta AND Codbanco = " & codbanco1 & " AND CODEMPRESA = " & codempresa & " "
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@codplancuenta", planCuentaValor)
             cmd.Parameters.AddWithValue("@descripcion", If(Descripcion, ""))
             cmd.Parameters.AddWithValue("@numcuenta", If(numcuenta, ""))
+            cmd.Parameters.AddWithValue("@fechaapertura", Fechaapertura)
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 
