@@ -64,9 +64,11 @@ Public Class TipoCuentaPrueba
     <Fact>
     Public Sub ModificarprioriQuitaLaPreferencia()
         Dim codigo As Integer = tipos.Insertar("01", "Ahorro", "1", 1, 207)
-        Assert.True(tipos.Modificarpriori(9, 207))
+        ' En un equipo con fechas mes/día FECGRA toma la fecha de hoy
+        EnCultura("en-US", Sub() Assert.True(tipos.Modificarpriori(9, 207)))
         Assert.Equal("0", Prioridad(codigo))
         Assert.Equal(9, CInt(Valor("SELECT CODUSUARIO FROM TipoCuenta WHERE CODTIPOCUENTA = " & codigo)))
+        Assert.Equal(Date.Today, CDate(Valor("SELECT FECGRA FROM TipoCuenta WHERE CODTIPOCUENTA = " & codigo)).Date)
     End Sub
 
 End Class

@@ -47,7 +47,7 @@ namespace SentTipoCuenta
             if (maximo == 0) maximo = 1;
             // Round-trips the current time through its string form under the es-PY culture. The
             // result only feeds strFecha; the inserted row takes its date from getdate() instead.
-            b = DateTime.Parse (Conversions.ToString (DateAndTime.Now), formato);
+            b = DateTime.Parse (DateAndTime.Now.ToString (formato), formato);
             strFecha = Conversions.ToString (b);
             myTrans = cnn.BeginTransaction (IsolationLevel.ReadCommitted, "TipoCuentaInsertar");
             cmd.Connection = cnn;
@@ -115,7 +115,7 @@ namespace SentTipoCuenta
             BD.ABD s = new BD.ABD ();
             cnn = s.Abrir ();
             var cmd = cnn.CreateCommand ();
-            b = DateTime.Parse (Conversions.ToString (DateAndTime.Now), formato);
+            b = DateTime.Parse (DateAndTime.Now.ToString (formato), formato);
             strFecha = Conversions.ToString (b);
             myTrans = cnn.BeginTransaction (IsolationLevel.ReadCommitted, "TipoCuentaEliminar");
             cmd.Connection = cnn;
@@ -165,7 +165,7 @@ namespace SentTipoCuenta
             BD.ABD s = new BD.ABD ();
             cnn = s.Abrir ();
             var cmd = cnn.CreateCommand ();
-            b = DateTime.Parse (Conversions.ToString (DateAndTime.Now), formato);
+            b = DateTime.Parse (DateAndTime.Now.ToString (formato), formato);
             strFecha = Conversions.ToString (b);
             myTrans = cnn.BeginTransaction (IsolationLevel.ReadCommitted, "TipoCuentaModificar");
             cmd.Connection = cnn;
@@ -262,18 +262,18 @@ namespace SentTipoCuenta
 
             //'Abrir a la conexión
             cnn = s.Abrir ();
-            b = DateTime.Parse (Conversions.ToString (DateAndTime.Now), formato);
+            b = DateTime.Parse (DateAndTime.Now.ToString (formato), formato);
             strFecha = Conversions.ToString (b);
             string infSi = "0";
             string infNo = "1";
             try
             {
                 sql = "";
-                // FECGRA gets the formatted local time string as a parameter. Insertar and
-                // Modificar take the date from GETDATE() on the server instead.
+                // FECGRA gets the local time as a date parameter. Insertar and Modificar take the
+                // date from GETDATE() on the server instead.
                 sql = "UPDATE TipoCuenta SET CODUSUARIO = '" + Conversions.ToString (cod_Usuario) + "', FECGRA = @fecgra, PRIORIDAD = '" + infSi + "' " + "WHERE " + "PRIORIDAD = '" + infNo + "' AND CODEMPRESA = " + Conversions.ToString (cod_empresa) + " ";
                 cmd = new SqlCommand (sql, cnn);
-                cmd.Parameters.AddWithValue ("@fecgra", (object)strFecha ?? DBNull.Value);
+                cmd.Parameters.AddWithValue ("@fecgra", b);
                 cmd.ExecuteNonQuery ();
             }
             catch (Exception ex)
