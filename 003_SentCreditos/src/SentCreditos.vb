@@ -52,7 +52,7 @@ Public Class SentCreditos
         Dim codigo As Long
         codigo = sentfuncion.Maximo("codcredito", "Creditos") + 1
 
-        b = Date.Parse(Now, formato)
+        b = Date.Parse(Now.ToString(formato), formato)
         strFecha = b
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CreditosInsertar")
@@ -191,7 +191,7 @@ Public Class SentCreditos
         'creamos el objeto comand
         Dim cmd As SqlCommand = cnn.CreateCommand
 
-        b = Date.Parse(Now, formato)
+        b = Date.Parse(Now.ToString(formato), formato)
         strFecha = b
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CreditosEliminar")
         cmd.Connection = cnn
@@ -266,7 +266,7 @@ Public Class SentCreditos
             codEmpresaOrden = codempresa
         End If
 
-        b = Date.Parse(Now, formato)
+        b = Date.Parse(Now.ToString(formato), formato)
         strFecha = b
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CreditosModificar")
