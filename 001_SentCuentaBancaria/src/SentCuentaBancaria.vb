@@ -210,9 +210,11 @@ Public Class SentCuentaBancaria
         ' matches the stored key.
         da = New SqlDataAdapter("SELECT RTRIM(NUMCUENTA) As NUMCUENTA, codbanco FROM CUENTABANCARIA WHERE CODEMPRESA = " & cod_empresa & "", cnn)
         ds = New DataSet
-        da.Fill(ds)
-
-        abd.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            abd.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -235,9 +237,11 @@ Public Class SentCuentaBancaria
         ' missing.
         da.SelectCommand.Parameters.AddWithValue("@codigo_de_busqueda", If(codigo_de_busqueda, ""))
         ds = New DataSet
-        da.Fill(ds)
-
-        abd.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            abd.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 

@@ -227,8 +227,14 @@ namespace SentTipoCuenta
             da = new SqlDataAdapter ();
             da = new SqlDataAdapter ("SELECT " + "codTipoCuenta " + "FROM " + "TipoCuenta " + "WHERE " + "CODEMPRESA = " + Conversions.ToString (cod_empresa) + "", cnn);
             ds = new DataSet ();
-            da.Fill (ds);
-            s.Cerrar (ref cnn);
+            try
+            {
+                da.Fill (ds);
+            }
+            finally
+            {
+                s.Cerrar (ref cnn);
+            }
             return ds;
         }
 
@@ -244,8 +250,14 @@ namespace SentTipoCuenta
             sql = "SELECT " + "rtrim(numTipoCuenta) as numTipoCuenta, " + "rtrim(desTipoCuenta) as desTipoCuenta, " + "PRIORIDAD " + "FROM " + "TipoCuenta" + " WHERE " + "codTipoCuenta" + " = " + Conversions.ToString (codigo_de_busqueda) + " AND CODEMPRESA = " + Conversions.ToString (codigo_empresa) + "";
             da = new SqlDataAdapter (sql, cnn);
             ds = new DataSet ();
-            da.Fill (ds);
-            s.Cerrar (ref cnn);
+            try
+            {
+                da.Fill (ds);
+            }
+            finally
+            {
+                s.Cerrar (ref cnn);
+            }
             return ds;
         }
 

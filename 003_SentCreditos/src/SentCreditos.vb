@@ -429,9 +429,11 @@ Public Class SentCreditos
 
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-
-        conec.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            conec.Cerrar(cnn)
+        End Try
 
         Return ds
 
@@ -471,9 +473,11 @@ Public Class SentCreditos
         da = New SqlDataAdapter(sql, cnn)
         da.SelectCommand.Parameters.AddWithValue("@CODCREDITO", If(codigo_de_busqueda, ""))
         ds = New DataSet
-        da.Fill(ds)
-
-        conec.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            conec.Cerrar(cnn)
+        End Try
 
         Return ds
 
@@ -548,7 +552,7 @@ Public Class SentCreditos
             Next
 
             cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
+            If cont > 0 Then cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 
             auditoria.InsertarMovimiento("Conciliación de Depósitos", "", "Banco = " & banco & " Cuenta = " & cuenta, "", "", "", "", "Hasta Fecha = " & hastafecha,
@@ -645,7 +649,7 @@ Public Class SentCreditos
             Next
 
             cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
+            If cont > 0 Then cmd.ExecuteNonQuery()
 
             auditoria.InsertarMovimiento("Desconciliación de Depósitos", "", "Banco = " & banco & " Cuenta = " & cuenta, "", "", "", "", "Hasta Fecha = " & hastafecha,
                         "", "", "", cont, 1, 0, 0, codUsuario, codEmpresa, cmd)
