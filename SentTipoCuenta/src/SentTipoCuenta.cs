@@ -63,7 +63,7 @@ namespace SentTipoCuenta
                 sql = "";
                 // The key, user and company are numbers turned into text, so they can go straight
                 // into the SQL. The user-supplied strings go in as parameters.
-                sql = "INSERT INTO " + "TipoCuenta (" + "codTipoCuenta, " + "numTipoCuenta, " + "desTipoCuenta, " + "CODUSUARIO, " + "CODEMPRESA, " + "PRIORIDAD, " + "FECGRA" + ") " + "VALUES (" + Conversions.ToString (maximo) + ", " + "@numTipoCuenta, " + "@desTipoCuenta, " + Conversions.ToString (usugra) + "," + Conversions.ToString (codempresa) + "," + "@prioridad" + ", getdate ()" + ")";
+                sql = "INSERT INTO TipoCuenta (codTipoCuenta, numTipoCuenta, desTipoCuenta, CODUSUARIO, CODEMPRESA, PRIORIDAD, FECGRA) VALUES (" + Conversions.ToString (maximo) + ", @numTipoCuenta, @desTipoCuenta, " + Conversions.ToString (usugra) + "," + Conversions.ToString (codempresa) + ",@prioridad, getdate ())";
                 cmd.CommandText = sql;
                 cmd.Parameters.AddWithValue ("@numTipoCuenta", (object)numTipoCuenta ?? DBNull.Value);
                 cmd.Parameters.AddWithValue ("@desTipoCuenta", (object)desTipoCuenta ?? DBNull.Value);
@@ -123,7 +123,7 @@ namespace SentTipoCuenta
             try
             {
                 sql = "";
-                sql = "DELETE FROM " + "TipoCuenta " + "WHERE codTipoCuenta = " + Conversions.ToString (valor_de_la_clave_primaria) + "";
+                sql = "DELETE FROM TipoCuenta WHERE codTipoCuenta = " + Conversions.ToString (valor_de_la_clave_primaria) + "";
                 cmd.CommandText = sql;
                 cmd.ExecuteNonQuery ();
                 // The flags 0,0,1 mark this audit entry as a deletion. Insertar passes 1,0,0 and
@@ -179,7 +179,7 @@ namespace SentTipoCuenta
             try
             {
                 sql = "";
-                sql = "UPDATE " + "TipoCuenta " + "SET " + "desTipoCuenta=" + "@desTipoCuenta," + "CODUSUARIO=" + Conversions.ToString (usugra) + "," + "CODEMPRESA=" + Conversions.ToString (codempresa) + "," + "PRIORIDAD = " + "@prioridad" + "," + "FECGRA = GETDATE ()" + " WHERE " + "numTipoCuenta=" + "@numTipoCuenta" + " AND CODEMPRESA = " + Conversions.ToString (codempresa) + "";
+                sql = "UPDATE TipoCuenta SET desTipoCuenta=@desTipoCuenta,CODUSUARIO=" + Conversions.ToString (usugra) + ",CODEMPRESA=" + Conversions.ToString (codempresa) + ",PRIORIDAD = @prioridad,FECGRA = GETDATE () WHERE numTipoCuenta=@numTipoCuenta AND CODEMPRESA = " + Conversions.ToString (codempresa) + "";
                 cmd.CommandText = sql;
                 cmd.Parameters.AddWithValue ("@desTipoCuenta", (object)desTipoCuenta ?? DBNull.Value);
                 cmd.Parameters.AddWithValue ("@prioridad", (object)prioridad ?? DBNull.Value);
@@ -225,7 +225,7 @@ namespace SentTipoCuenta
             BD.ABD s = new BD.ABD ();
             cnn = s.Abrir ();
             da = new SqlDataAdapter ();
-            da = new SqlDataAdapter ("SELECT " + "codTipoCuenta " + "FROM " + "TipoCuenta " + "WHERE " + "CODEMPRESA = " + Conversions.ToString (cod_empresa) + "", cnn);
+            da = new SqlDataAdapter ("SELECT codTipoCuenta FROM TipoCuenta WHERE CODEMPRESA = " + Conversions.ToString (cod_empresa) + "", cnn);
             ds = new DataSet ();
             try
             {
@@ -247,7 +247,7 @@ namespace SentTipoCuenta
             sql = "";
             // rtrim strips trailing padding from the text columns. The row must match both the key
             // and the company.
-            sql = "SELECT " + "rtrim(numTipoCuenta) as numTipoCuenta, " + "rtrim(desTipoCuenta) as desTipoCuenta, " + "PRIORIDAD " + "FROM " + "TipoCuenta" + " WHERE " + "codTipoCuenta" + " = " + Conversions.ToString (codigo_de_busqueda) + " AND CODEMPRESA = " + Conversions.ToString (codigo_empresa) + "";
+            sql = "SELECT rtrim(numTipoCuenta) as numTipoCuenta, rtrim(desTipoCuenta) as desTipoCuenta, PRIORIDAD FROM TipoCuenta WHERE codTipoCuenta = " + Conversions.ToString (codigo_de_busqueda) + " AND CODEMPRESA = " + Conversions.ToString (codigo_empresa) + "";
             da = new SqlDataAdapter (sql, cnn);
             ds = new DataSet ();
             try
@@ -283,7 +283,7 @@ namespace SentTipoCuenta
                 sql = "";
                 // FECGRA gets the local time as a date parameter. Insertar and Modificar take the
                 // date from GETDATE() on the server instead.
-                sql = "UPDATE TipoCuenta SET CODUSUARIO = '" + Conversions.ToString (cod_Usuario) + "', FECGRA = @fecgra, PRIORIDAD = '" + infSi + "' " + "WHERE " + "PRIORIDAD = '" + infNo + "' AND CODEMPRESA = " + Conversions.ToString (cod_empresa) + " ";
+                sql = "UPDATE TipoCuenta SET CODUSUARIO = '" + Conversions.ToString (cod_Usuario) + "', FECGRA = @fecgra, PRIORIDAD = '" + infSi + "' WHERE PRIORIDAD = '" + infNo + "' AND CODEMPRESA = " + Conversions.ToString (cod_empresa) + " ";
                 cmd = new SqlCommand (sql, cnn);
                 cmd.Parameters.AddWithValue ("@fecgra", b);
                 cmd.ExecuteNonQuery ();
