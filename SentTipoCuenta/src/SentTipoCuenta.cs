@@ -36,7 +36,7 @@ namespace SentTipoCuenta
         public int Insertar (string numTipoCuenta, string desTipoCuenta, string prioridad, int usugra, int codempresa)
         {
             cnn = new SqlConnection ();
-            int Intenteror;
+            int resultado;
             BD.ABD s = new BD.ABD ();
             cnn = s.Abrir ();
             var cmd = cnn.CreateCommand ();
@@ -77,7 +77,7 @@ namespace SentTipoCuenta
                 myTrans.Commit ();
                 // Returns the new key on success and 0 on any failure. A key can never be 0 here,
                 // so 0 cannot be mistaken for a real key.
-                Intenteror = checked((int)maximo);
+                resultado = checked((int)maximo);
             }
             catch (Exception ex)
             {
@@ -94,14 +94,14 @@ namespace SentTipoCuenta
                     ProjectData.ClearProjectError ();
                 }
 
-                Intenteror = 0;
+                resultado = 0;
                 ProjectData.ClearProjectError ();
             }
             finally
             {
                 s.Cerrar (ref cnn);
             }
-            return Intenteror;
+            return resultado;
         }
 
         /// <summary>
@@ -161,7 +161,7 @@ namespace SentTipoCuenta
         public int Modificar (string numTipoCuenta, string desTipoCuenta, string prioridad, int usugra, int codempresa)
         {
             cnn = new SqlConnection ();
-            int Intentero;
+            int resultado;
             BD.ABD s = new BD.ABD ();
             cnn = s.Abrir ();
             var cmd = cnn.CreateCommand ();
@@ -190,7 +190,7 @@ namespace SentTipoCuenta
                 myTrans.Commit ();
                 // Success is reported as -1 and failure as 0, unlike Insertar, which returns the
                 // new key.
-                Intentero = -1;
+                resultado = -1;
             }
             catch (Exception ex)
             {
@@ -205,14 +205,14 @@ namespace SentTipoCuenta
                     ProjectData.ClearProjectError ();
                 }
 
-                Intentero = 0;
+                resultado = 0;
                 ProjectData.ClearProjectError ();
             }
             finally
             {
                 s.Cerrar (ref cnn);
             }
-            return Intentero;
+            return resultado;
         }
 
         /// <summary>
@@ -276,14 +276,14 @@ namespace SentTipoCuenta
             cnn = s.Abrir ();
             b = DateTime.Parse (DateAndTime.Now.ToString (formato), formato);
             strFecha = Conversions.ToString (b);
-            string infSi = "0";
-            string infNo = "1";
+            string prioridadNo = "0";
+            string prioridadSi = "1";
             try
             {
                 sql = "";
                 // FECGRA gets the local time as a date parameter. Insertar and Modificar take the
                 // date from GETDATE() on the server instead.
-                sql = "UPDATE TipoCuenta SET CODUSUARIO = '" + Conversions.ToString (cod_Usuario) + "', FECGRA = @fecgra, PRIORIDAD = '" + infSi + "' WHERE PRIORIDAD = '" + infNo + "' AND CODEMPRESA = " + Conversions.ToString (cod_empresa) + " ";
+                sql = "UPDATE TipoCuenta SET CODUSUARIO = '" + Conversions.ToString (cod_Usuario) + "', FECGRA = @fecgra, PRIORIDAD = '" + prioridadNo + "' WHERE PRIORIDAD = '" + prioridadSi + "' AND CODEMPRESA = " + Conversions.ToString (cod_empresa) + " ";
                 cmd = new SqlCommand (sql, cnn);
                 cmd.Parameters.AddWithValue ("@fecgra", b);
                 cmd.ExecuteNonQuery ();
