@@ -26,7 +26,7 @@ namespace SentTipoCuenta
         private CultureInfo formato;
         private DateTime fecha;
         private DateTime b;
-        public SentTipoCuenta () : base ()
+        public SentTipoCuenta ()
         {
             sentFuncion = new Funcion.Funcion ();
             auditoria = new SentAuditoria.Auditoria ();
@@ -54,8 +54,8 @@ namespace SentTipoCuenta
             cmd.Transaction = myTrans;
             if (Conversions.ToDouble (prioridad) == 1d)
             {
-                if (sentFuncion.ExistePrioridad ("TipoCuenta", "CODTipoCuenta", (long)codempresa, "codempresa", "prioridad"))
-                    sentFuncion.EstablerPrioridad ("TipoCuenta", (long)usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+                if (sentFuncion.ExistePrioridad ("TipoCuenta", "CODTipoCuenta", codempresa, "codempresa", "prioridad"))
+                    sentFuncion.EstablerPrioridad ("TipoCuenta", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
             }
 
             try
@@ -73,29 +73,25 @@ namespace SentTipoCuenta
                 // bound to the open transaction. That way the audit row commits or rolls back
                 // together with the insert.
                 cmd.Parameters.Clear ();
-                auditoria.InsertarTabla ("Tipo de Cuenta", numTipoCuenta, desTipoCuenta, 1, 0, 0, (long)usugra, (long)codempresa, cmd);
+                auditoria.InsertarTabla ("Tipo de Cuenta", numTipoCuenta, desTipoCuenta, 1, 0, 0, usugra, codempresa, cmd);
                 myTrans.Commit ();
                 // Returns the new key on success and 0 on any failure. A key can never be 0 here,
                 // so 0 cannot be mistaken for a real key.
                 resultado = checked((int)maximo);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError (ex);
                 try
                 {
                     // The rollback names the transaction. A failure while rolling back is dropped,
                     // so the caller only ever sees the return value.
                     myTrans.Rollback ("TipoCuentaInsertar");
                 }
-                catch (SqlException ex2)
+                catch (SqlException)
                 {
-                    ProjectData.SetProjectError (ex2);
-                    ProjectData.ClearProjectError ();
                 }
 
                 resultado = 0;
-                ProjectData.ClearProjectError ();
             }
             finally
             {
@@ -132,20 +128,16 @@ namespace SentTipoCuenta
                 myTrans.Commit ();
                 return true;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError (ex);
                 try
                 {
                     myTrans.Rollback ("TipoCuentaEliminar");
                 }
-                catch (SqlException ex2)
+                catch (SqlException)
                 {
-                    ProjectData.SetProjectError (ex2);
-                    ProjectData.ClearProjectError ();
                 }
 
-                ProjectData.ClearProjectError ();
                 return false;
             }
             finally
@@ -172,8 +164,8 @@ namespace SentTipoCuenta
             cmd.Transaction = myTrans;
             if (Conversions.ToDouble (prioridad) == 1d)
             {
-                if (sentFuncion.ExistePrioridad ("TipoCuenta", "CODTipoCuenta", (long)codempresa, "codempresa", "prioridad"))
-                    sentFuncion.EstablerPrioridad ("TipoCuenta", (long)usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+                if (sentFuncion.ExistePrioridad ("TipoCuenta", "CODTipoCuenta", codempresa, "codempresa", "prioridad"))
+                    sentFuncion.EstablerPrioridad ("TipoCuenta", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
             }
 
             try
@@ -186,27 +178,23 @@ namespace SentTipoCuenta
                 cmd.Parameters.AddWithValue ("@numTipoCuenta", (object)numTipoCuenta ?? DBNull.Value);
                 cmd.ExecuteNonQuery ();
                 cmd.Parameters.Clear ();
-                auditoria.InsertarTabla ("Tipo de Cuenta", numTipoCuenta, desTipoCuenta, 0, 1, 0, (long)usugra, (long)codempresa, cmd);
+                auditoria.InsertarTabla ("Tipo de Cuenta", numTipoCuenta, desTipoCuenta, 0, 1, 0, usugra, codempresa, cmd);
                 myTrans.Commit ();
                 // Success is reported as -1 and failure as 0, unlike Insertar, which returns the
                 // new key.
                 resultado = -1;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError (ex);
                 try
                 {
                     myTrans.Rollback ("TipoCuentaModificar");
                 }
-                catch (SqlException ex2)
+                catch (SqlException)
                 {
-                    ProjectData.SetProjectError (ex2);
-                    ProjectData.ClearProjectError ();
                 }
 
                 resultado = 0;
-                ProjectData.ClearProjectError ();
             }
             finally
             {
@@ -268,11 +256,11 @@ namespace SentTipoCuenta
         /// </summary>
         public bool Modificarpriori (int cod_Usuario, int cod_empresa)
         {
-            //'Instanciar a la conexión
+            // Instanciar a la conexión
             cnn = new SqlConnection ();
             BD.ABD s = new BD.ABD ();
 
-            //'Abrir a la conexión
+            // Abrir a la conexión
             cnn = s.Abrir ();
             b = DateTime.Parse (DateAndTime.Now.ToString (formato), formato);
             strFecha = Conversions.ToString (b);
@@ -288,10 +276,8 @@ namespace SentTipoCuenta
                 cmd.Parameters.AddWithValue ("@fecgra", b);
                 cmd.ExecuteNonQuery ();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError (ex);
-                ProjectData.ClearProjectError ();
                 return false;
             }
             finally
