@@ -707,9 +707,6 @@ Public Class SentCreditos
             cmd = New SqlCommand(sql, cnn)
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCheques)
-
-            Dim cant As Long
-            cant = dtCheques.Rows.Count
         Catch ex As Exception
             MsgBox(ex.ToString)
 
@@ -842,8 +839,6 @@ Public Class SentCreditos
             cmd = New SqlCommand(sql, cnn)
             da = New SqlDataAdapter(cmd)
             da.Fill(dtBilletes)
-            Dim cant As Long
-            cant = dtBilletes.Rows.Count
         Catch ex As Exception
             MsgBox(ex.ToString)
 
